@@ -49,6 +49,8 @@ Module Module1
                 End If
             Next i
 
+            DeleteDirectory(SQLPath)
+            DeleteDirectory(SQLDataRoot)
         End If
     End Sub
 
