@@ -119,13 +119,14 @@ Module Module1
             If ErrInfo = "" And RegValue = "" Then
                 ErrInfo = "No value found for requested registry key"
             End If
+            If Not RegSubKey Is Nothing Then RegSubKey.Close()
         End Try
 
     End Function
 
     Public Function DeleteDirectory(ByVal FullPath As String) As Boolean
-        Dim di As New DirectoryInfo(FullPath)
         Try
+            Dim di As New DirectoryInfo(FullPath)
             ' True deletes all contents recursively. Any failure returns False instead of
             ' throwing.
             di.Delete(True)

@@ -104,7 +104,7 @@ Public Class UninstallTests
     Public Sub NoArgumentsPurgeFastCash()
         Seed(SqlServer & "FastCash\Setup", "ProductCode", "{" & Guid.NewGuid().ToString() & "}")
 
-        Run("")
+        Assert.Equal(0, Run(""))
 
         Assert.False(Exists(SqlServer & "FastCash"))
     End Sub
